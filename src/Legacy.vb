@@ -167,9 +167,9 @@ Public Class Legacy
             Return _Initialized
         End Get
     End Property
-    Public ReadOnly Property mErrorMessage() As Boolean
+    Public ReadOnly Property mErrorMessage() As String
         Get
-            Return CBool(_ErrorMssg)
+            Return _ErrorMssg
         End Get
     End Property
 
