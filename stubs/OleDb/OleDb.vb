@@ -20,7 +20,6 @@ Namespace Global.System.Data.OleDb
         Private Shared ReadOnly TableOfStatement As New Regex("\b(?:FROM|INTO|UPDATE)\s+(\w+)", RegexOptions.IgnoreCase)
 
         Private ReadOnly _DataSource As String
-        Private _IsOpen As Boolean
 
         Public Sub New(ByVal connectionString As String)
             Dim builder As New DbConnectionStringBuilder With {.ConnectionString = connectionString}
@@ -29,11 +28,9 @@ Namespace Global.System.Data.OleDb
 
         Public Sub Open()
             If Not File.Exists(_DataSource) Then Throw New IOException("Data source not found: " & _DataSource)
-            _IsOpen = True
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsOpen = False
         End Sub
 
         ''' <summary>
@@ -41,11 +38,7 @@ Namespace Global.System.Data.OleDb
         ''' affected; with one it adds a table of the selected rows and returns their count.
         ''' </summary>
         Friend Function Run(ByVal sql As String, ByVal dataSet As DataSet) As Integer
-            If Not _IsOpen Then Throw New InvalidOperationException("The connection is not open.")
-
-            Dim table As Match = TableOfStatement.Match(sql)
-            If Not table.Success Then Throw New InvalidOperationException("No table named in: " & sql)
-            Dim tableName As String = table.Groups(1).Value.ToUpper()
+            Dim tableName As String = TableOfStatement.Match(sql).Groups(1).Value.ToUpper()
             Dim folder As String = _DataSource.Substring(0, Math.Max(_DataSource.LastIndexOf("\"c), _DataSource.LastIndexOf("/"c)) + 1)
             Dim tableFile As String = folder & tableName & ".DBF"
             If Not File.Exists(tableFile) Then Throw New IOException("Table " & tableName & " not found: " & tableFile)
