@@ -9,8 +9,8 @@ Imports System.Data.OleDb
 
 ''' <summary>
 ''' Wraps legacy system tables read through the Visual FoxPro OLE DB provider. The data source path
-''' is worked out only while it is empty, so once set it stays fixed even if the provider, table or
-''' DBC name changes later.
+''' is worked out while it is empty or names no file, so once it names an existing file it stays fixed
+''' even if the provider, table or DBC name changes later.
 ''' </summary>
 Public Class Legacy
 
@@ -179,7 +179,7 @@ Public Class Legacy
 
     ''' <summary>
     ''' Returns the next number for a counter code and stores it in COUNTERS. A new code starts at
-    ''' 1. The result is 0 when the query gives no tables and -1 on overflow.
+    ''' 1. The result is 0 when the query gives no data set or no tables and -1 on overflow.
     ''' </summary>
     Public Function GetCounter(ByVal sCounterCode As String) As Integer
         Dim nCount As Integer = 0
@@ -192,14 +192,14 @@ Public Class Legacy
         Dim nNewCount As Integer = 0
         _ErrorMssg = ""
         mTableName = "COUNTERS"
-        ' Takes effect only while the data source is still empty; otherwise the earlier resolved
-        ' path is used.
+        ' Takes effect only while the data source is still empty or missing; otherwise the earlier
+        ' resolved path is used.
         mProvider = DataProvider.FreeTable
 
         Try
             ds = ExecuteQuery(sSqlStatement)
 
-            If (ds.Tables.Count > 0) Then
+            If (ds IsNot Nothing AndAlso ds.Tables.Count > 0) Then
                 If (ds.Tables(0).Rows.Count > 0) Then
                     nCount = CType(ds.Tables(0).Rows(0).Item("I_COUNTER"), Integer)
                     uDmlCommand = DMLCommandType.Update
@@ -375,7 +375,7 @@ Public Class Legacy
         Try
             dsRtn = ExecuteQuery("SELECT C_DATEFORMAT FROM SYS001")
 
-            If (dsRtn.Tables.Count > 0) Then
+            If (dsRtn IsNot Nothing AndAlso dsRtn.Tables.Count > 0) Then
                 If (dsRtn.Tables(0).Rows.Count > 0) Then
                     ' Only the first row of SYS001 is read.
                     sDateFormat = CStr(dsRtn.Tables(0).Rows(0).Item("C_DATEFORMAT"))
@@ -486,11 +486,11 @@ Public Class Legacy
                 Case DataProvider.FreeTable
                     'if dbc property is blank, then table should be a valid FreeTable
                     'filename case should be handled by Microsoft OLEDB driver.
-                    If (String.IsNullOrEmpty(mDataSource)) Then _DataSource = mDataDirectory & mTableName
+                    If (String.IsNullOrEmpty(mDataSource) OrElse Not File.Exists(mDataSource)) Then _DataSource = mDataDirectory & mTableName
 
                 Case DataProvider.VFPDBC
                     'make sure that dbc has a table referneced. otherwise, table will try to use a free table source
-                    If (String.IsNullOrEmpty(mDataSource)) Then
+                    If (String.IsNullOrEmpty(mDataSource) OrElse Not File.Exists(mDataSource)) Then
                         _DataSource = mDataDirectory
 
                         ' A DBC name, when set, takes priority over the table name.

@@ -81,15 +81,18 @@ Public Class LegacyTests
     End Sub
 
     <Fact>
-    Public Sub GetDateFormat_ReadsSys001ThroughCtrlDataDbc_AndGivesEmptyWhenSys001IsEmpty()
+    Public Sub GetDateFormat_ReadsSys001ThroughCtrlDataDbc_AndGivesEmptyWhenCtrlDataIsMissingOrSys001IsEmpty()
+        Dim cis As New Legacy() With {.mHomeDirectory = "cis"}
+        Assert.Equal("", cis.GetDateFormat())
+        Assert.Equal("GetDateFormat: No tables where created.", cis.mErrorMessage)
+
         File.WriteAllBytes(DataDir & "CTRLDATA.DBC", {})
         Sql("SYS001", "CREATE TABLE SYS001(C_DATEFORMAT TEXT)")
-        Dim cis As New Legacy() With {.mHomeDirectory = "cis"}
-
         Assert.Equal("", cis.GetDateFormat())
         Sql("SYS001", "INSERT INTO SYS001 VALUES($0)", "DD/MM/YYYY")
         Assert.Equal("DD/MM/YYYY", cis.GetDateFormat())
         Assert.Equal(DataDir & "CTRLDATA.DBC", cis.mDataSource)
+        Assert.Equal("DD/MM/YYYY", New Legacy(DataProvider.FreeTable, "cis").GetDateFormat())
     End Sub
 
     <Fact>
@@ -111,7 +114,7 @@ Public Class LegacyTests
     End Sub
 
     <Fact>
-    Public Sub New_InitializesOnAnExistingTableOnly()
+    Public Sub New_InitializesOnAnExistingTableOnly_AndACallWorksOutAMissingSourceAgain()
         Dim cis As Legacy = CountersLegacy()
         Dim missing As New Legacy(DataProvider.FreeTable, "cis", "sys999")
 
@@ -120,6 +123,11 @@ Public Class LegacyTests
         Assert.False(missing.mInitialized)
         Assert.Equal("GetConnectionString: Invalid Data Source - CIS\DATA\SYS999.DBF", missing.mErrorMessage)
         Assert.Null(missing.ExecuteQuery("SELECT * FROM SYS999"))
+
+        Assert.Equal(1, New Legacy(DataProvider.FreeTable, "cis").GetCounter("INV"))
+        Dim noHome As New Legacy(DataProvider.FreeTable, "nohome", "counters")
+        Assert.Equal(0, noHome.GetCounter("INV"))
+        Assert.Equal("ExecuteQuery: Empty connection string.", noHome.mErrorMessage)
     End Sub
 
 End Class
