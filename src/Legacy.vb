@@ -39,9 +39,9 @@ Public Class Legacy
     Private _Catalog As String
 
     ''' <summary>
-    ''' Same as Integer.MaxValue; adding one to a counter at this value would overflow.
+    ''' Adding one to a counter at this value would overflow.
     ''' </summary>
-    Private Const COUNTER_OVERFLOW As Integer = 2147483647 'Integer.MaxValue
+    Private Const COUNTER_OVERFLOW As Integer = Integer.MaxValue
 
 #End Region
 
